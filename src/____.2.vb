@@ -266,7 +266,7 @@ Friend NotInheritable Class 播放器歌词呈现器
 
     Private Function 生成显示行(item As LRC歌词条目, 字体名称 As String, fontSize As Single, 字体样式 As FontStyle, maximumWidth As Single) As String()
         Dim result = New List(Of String)(Math.Max(1, item.文本.Count))
-        For Each text In item.文本
+        For Each text As String In item.文本
             result.AddRange(自动换行(If(text, String.Empty), 字体名称, fontSize, 字体样式, maximumWidth))
         Next
         If result.Count = 0 Then result.Add(String.Empty)
