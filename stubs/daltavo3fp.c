@@ -640,6 +640,7 @@ API int DALTAVO3FP_LoadExternalAudio(player_t *p, const char *path, int32_t stre
     p->external = m;
     p->has_external = 1;
     p->external_offset = offset;
+    p->discarded_block = -1;
     LEAVE(p);
 }
 
@@ -654,6 +655,7 @@ API int DALTAVO3FP_ClearExternalAudio(player_t *p) {
     ENTER(p);
     free_media(&p->external);
     p->has_external = 0;
+    p->discarded_block = -1;
     LEAVE(p);
 }
 
