@@ -43,13 +43,28 @@ Public Class 启动测试
 
     <Fact>
     Public Sub 显示器唤醒_视频播放时保持并在结束时清除()
-        播放(写PPM(Path.Combine(目录, "v.ppm"), 25),
+        播放(写PPM(Path.Combine(目录, "v.ppm"), 50),
             Sub(窗体)
                 Assert.Null(窗体.歌词呈现器)
                 等到(Function() SetThreadExecutionState(0) = &H80000002UI, 界面:=True)
                 等到(Function() 窗体.会话.当前快照.状态 = 播放状态.已停止, 界面:=True)
                 等到(Function() SetThreadExecutionState(0) = &H80000000UI, 界面:=True)
             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub 显示器唤醒请求_只在播放视频时请求且释放时撤销()
+        Dim 快照 = Function(状态 As 播放状态, 视频流 As Integer) New 播放器快照(New 原生播放器快照() With {.状态 = CUInt(状态), .当前视频流 = 视频流})
+        Using 请求 As New 显示器唤醒请求()
+            请求.更新(快照(播放状态.正在播放, -1))
+            Assert.Equal(&H80000000UI, SetThreadExecutionState(0))
+            请求.更新(快照(播放状态.正在播放, 0))
+            Assert.Equal(&H80000002UI, SetThreadExecutionState(0))
+            请求.更新(Nothing)
+            Assert.Equal(&H80000000UI, SetThreadExecutionState(0))
+            请求.更新(快照(播放状态.正在播放, 1))
+        End Using
+        Assert.Equal(&H80000000UI, SetThreadExecutionState(0))
     End Sub
 
     <Fact>
