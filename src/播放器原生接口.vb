@@ -176,14 +176,12 @@ Friend NotInheritable Class 播放器原生句柄
     End Function
 End Class
 
-''' <summary>原生调用的结果码；0 为成功。</summary>
+''' <summary>
+''' 原生调用的结果码；0 为成功，其他值为失败，原因由 DALTAVO3FP_GetLastError 说明。
+''' </summary>
 Friend Enum 原生播放器结果
     成功 = 0
-    失败 = 1
-    无效参数 = 2
-    无效状态 = 3
     缓冲区不足 = 4
-    不支持 = 5
 End Enum
 
 ''' <summary>引擎线程调用的事件回调；详情为 UTF-8 JSON。</summary>

@@ -347,6 +347,9 @@ static int open_disc(player_t *p, const char *path) {
     }
     closedir(d);
     qsort(names, count, sizeof(char *), compare_names);
+    /* Files that are not media are skipped, not failures: the earlier last error stays. */
+    char *last_error = p->last_error;
+    p->last_error = NULL;
     media_t probe;
     for (int i = 0; i < count; i++) {
         struct stat st;
@@ -360,6 +363,8 @@ static int open_disc(player_t *p, const char *path) {
         }
     }
     free(names);
+    free(p->last_error);
+    p->last_error = last_error;
     if (!p->title_count) return fail(p, R_UNSUPPORTED, "光盘“%s”中没有可播放的标题。", path);
     p->disc = 1;
     p->title = 0;
