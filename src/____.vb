@@ -40,6 +40,7 @@ Public NotInheritable Class 媒体信息
     Public Property 是静态图片 As Boolean
 
     <JsonPropertyName("metadata")>
+    <JsonObjectCreationHandling(JsonObjectCreationHandling.Populate)>
     Public Property 元数据 As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     <JsonPropertyName("chapters")>

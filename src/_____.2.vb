@@ -65,6 +65,7 @@ Public NotInheritable Class 媒体流信息
     Public Property 特性 As String = String.Empty
     ''' <summary>流级元数据字典（如 title、BPS、NUMBER_OF_FRAMES 等）</summary>
     <Text.Json.Serialization.JsonPropertyName("metadata")>
+    <Text.Json.Serialization.JsonObjectCreationHandling(Text.Json.Serialization.JsonObjectCreationHandling.Populate)>
     Public Property 元数据 As New Dictionary(Of String, String)(StringComparer.OrdinalIgnoreCase)
 
     ' ---- 视频专属 ----

@@ -33,10 +33,10 @@ Public Class 模型测试
             """chapters"":[{""startTime100ns"":600000000,""title"":""第二章""}]," &
             """streams"":[{""index"":0,""type"":""video"",""codec"":""h264"",""width"":1920,""height"":1080," &
             """averageFrameRateNumerator"":30000,""averageFrameRateDenominator"":1001,""attachedPicture"":true}," &
-            "{""index"":1,""type"":""audio"",""sampleRate"":48000,""channels"":2,""nominalFrameRateNumerator"":5}]}"
+            "{""index"":1,""type"":""audio"",""sampleRate"":48000,""channels"":2,""nominalFrameRateNumerator"":5,""metadata"":{""BPS"":""128000""}}]}"
         Dim 信息 = JsonSerializer.Deserialize(Of 媒体信息)(JSON)
         Assert.Equal(TimeSpan.FromSeconds(90), 信息.时长)
-        Assert.Equal("样片", 信息.元数据("Title"))
+        Assert.Equal(("样片", "128000"), (信息.元数据("title"), 信息.流(1).元数据("bps")))
         Assert.Equal(("第二章", 600000000L), (信息.章节.Single().标题, 信息.章节.Single().开始时间100纳秒))
         Assert.Equal({"video", "audio"}, 信息.流.Select(Function(流) 流.类型).ToArray())
         Assert.Equal(29.97, 信息.流(0).平均帧率, 2)
