@@ -310,8 +310,8 @@ Friend NotInheritable Class 播放器歌词呈现器
 
     ''' <summary>
     ''' A binary search over grapheme counts finds the longest prefix that fits. A break that does
-    ''' not reach the end backs off to the last whitespace. Measuring whole graphemes keeps
-    ''' surrogate pairs and combining marks together.
+    ''' not reach the end backs off to the last whitespace at or before it. Measuring whole
+    ''' graphemes keeps surrogate pairs and combining marks together.
     ''' </summary>
     Private Shared Function 按字素换行(text As String, 字体 As Font, maximumWidth As Integer) As String()
         Dim starts = Globalization.StringInfo.ParseCombiningCharacters(text)
@@ -338,7 +338,7 @@ Friend NotInheritable Class 播放器歌词呈现器
             Loop
             Dim breakEnd = fitEnd
             If fitEnd < starts.Length Then
-                For cursor = fitEnd - 1 To lineStart + 1 Step -1
+                For cursor = fitEnd To lineStart + 1 Step -1
                     If Char.IsWhiteSpace(text, starts(cursor)) Then breakEnd = cursor : Exit For
                 Next
             End If

@@ -541,13 +541,15 @@ Partial Public NotInheritable Class 播放器会话
 
     ''' <summary>
     ''' Two-call protocol: the first call returns the needed size, including the terminator. A
-    ''' size of 1 or less therefore means empty text.
+    ''' size of 1 or less therefore means empty text. Without 检查失败 a failed call yields empty
+    ''' text instead of going to 检查结果, which reads the last error through this method.
     ''' </summary>
-    Private Function 读取原生文本(调用 As 文本调用) As String
+    Private Function 读取原生文本(调用 As 文本调用, Optional 检查失败 As Boolean = True) As String
         Dim 所需大小 As UInteger
         Dim 结果 = 调用(取得句柄(), IntPtr.Zero, 0UI, 所需大小)
         ' Both success and 缓冲区不足 are accepted from the sizing call.
         If 结果 <> 原生播放器结果.缓冲区不足 AndAlso CInt(结果) <> 0 Then
+            If Not 检查失败 Then Return String.Empty
             检查结果(结果)
         End If
         If 所需大小 <= 1UI Then Return String.Empty
@@ -555,7 +557,9 @@ Partial Public NotInheritable Class 播放器会话
         ' CInt throws OverflowException if the size exceeds Int32.MaxValue.
         Dim 缓冲区 = Marshal.AllocHGlobal(CInt(所需大小))
         Try
-            检查结果(调用(取得句柄(), 缓冲区, 所需大小, 所需大小))
+            结果 = 调用(取得句柄(), 缓冲区, 所需大小, 所需大小)
+            If Not 检查失败 AndAlso CInt(结果) <> 0 Then Return String.Empty
+            检查结果(结果)
             Return Marshal.PtrToStringUTF8(缓冲区)
         Finally
             Marshal.FreeHGlobal(缓冲区)
@@ -575,7 +579,7 @@ Partial Public NotInheritable Class 播放器会话
             ' Any failure while reading the native message is ignored so the original result
             ' code still surfaces.
             Try
-                Dim 错误消息 = 读取原生文本(AddressOf 播放器原生接口.DALTAVO3FP_GetLastError)
+                Dim 错误消息 = 读取原生文本(AddressOf 播放器原生接口.DALTAVO3FP_GetLastError, False)
                 If Not String.IsNullOrWhiteSpace(错误消息) Then
                     消息 = 错误消息
                 End If
