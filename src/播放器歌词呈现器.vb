@@ -38,10 +38,7 @@ Friend NotInheritable Class 播放器歌词呈现器
     Private Shared ReadOnly 歌词描边颜色 As UInteger = ARGB(120, 0, 0, 0)
     Private Shared ReadOnly 歌词阴影颜色 As UInteger = ARGB(120, 0, 0, 0)
     Private Shared ReadOnly 封面毛玻璃遮罩颜色 As UInteger = ARGB(120, 0, 0, 0)
-    ''' <summary>
-    ''' These values repeat the cover constants above, so a change must be made in both places.
-    ''' </summary>
-    Private Shared ReadOnly 默认呈现设置 As New 歌词呈现设置(20.0F, 5, 4, 封面毛玻璃遮罩颜色, 40.0F, 60.0F, 20.0F, 0.0F, 7.5F)
+    Private Shared ReadOnly 默认呈现设置 As New 歌词呈现设置(封面毛玻璃半径, 封面毛玻璃次数, 封面毛玻璃下采样倍率, 封面毛玻璃遮罩颜色, 封面区域宽度百分比, 歌词区域宽度百分比, 封面区域左内边距百分比, 封面区域右内边距百分比, 封面区域垂直内边距百分比)
     ''' <summary>
     ''' SingleLine measuring leaves every wrapping decision to this class.
     ''' </summary>
@@ -155,7 +152,7 @@ Friend NotInheritable Class 播放器歌词呈现器
         Dim 组间距 = 歌词组间距DIP * 缩放
         Dim 行跨度 = 行高 + 组间距
         ' Keeps 2.5% of the width spare for wrapping: a 400 px area wraps at 390 px.
-        Dim 显示文本宽度 = Math.Max(1.0F, 歌词区域.Width * 0.975F)
+        Dim 显示文本宽度 = Math.Max(1.0F, 歌词区域.Width * ((100.0F - 歌词换行水平安全边距百分比 * 2.0F) / 100.0F))
         Dim 当前索引 = 歌词.查找当前条目(播放位置)
         ' The index is -1 before the first timestamp. The view then centres on group 0, marks no
         ' line as current and does not scroll.
@@ -195,11 +192,11 @@ Friend NotInheritable Class 播放器歌词呈现器
         Next
         For 组索引 = 起始组 To 结束组
             Dim 组行 = 可见组(组索引 - 起始组)
-            Dim 当前组顶 = 组顶部(组索引 - 起始组)
-            Dim 当前组高度2 = 取得组高度(组行, 行高, 组间距)
+            Dim 组顶 = 组顶部(组索引 - 起始组)
+            Dim 组高度 = 取得组高度(组行, 行高, 组间距)
             ' Groups wholly outside the area are skipped. Their tops are still needed to stack the
             ' neighbours.
-            If 当前组顶 + 当前组高度2 < 歌词区域.Top OrElse 当前组顶 > 歌词区域.Bottom Then Continue For
+            If 组顶 + 组高度 < 歌词区域.Top OrElse 组顶 > 歌词区域.Bottom Then Continue For
             Dim 当前组 = 当前索引 >= 0 AndAlso 组索引 = 当前索引
             Dim 距离 = Math.Abs(组索引 - 中心组)
             Dim 颜色 = If(当前组, 当前歌词颜色, If(距离 <= 1, 相邻歌词颜色, If(距离 <= 2, 次相邻歌词颜色, 远端歌词颜色)))
@@ -210,7 +207,7 @@ Friend NotInheritable Class 播放器歌词呈现器
                 Dim 文本 = 组行(行索引)
                 If String.IsNullOrEmpty(文本) Then Continue For
                 Dim 命令 = 取得复用命令()
-                命令.设置文字(文本, 字体, 字号, New RectangleF(歌词区域.Left, 当前组顶 + 行索引 * 行跨度, 歌词区域.Width, 行高), 颜色, 歌词描边颜色, (1.0F + (当前歌词描边宽度DIP - 普通歌词描边宽度DIP) * 尺寸权重) * 缩放, 定时文字对齐.居中, 定时文字对齐.居中, 定时文字样式.无, 0UL, 歌词阴影颜色, 1.0F * 缩放, 1.0F * 缩放)
+                命令.设置文字(文本, 字体, 字号, New RectangleF(歌词区域.Left, 组顶 + 行索引 * 行跨度, 歌词区域.Width, 行高), 颜色, 歌词描边颜色, (普通歌词描边宽度DIP + (当前歌词描边宽度DIP - 普通歌词描边宽度DIP) * 尺寸权重) * 缩放, 定时文字对齐.居中, 定时文字对齐.居中, 定时文字样式.无, 0UL, 歌词阴影颜色, 歌词阴影X偏移DIP * 缩放, 歌词阴影Y偏移DIP * 缩放)
                 图层命令.Add(命令)
             Next
         Next
@@ -228,16 +225,16 @@ Friend NotInheritable Class 播放器歌词呈现器
         Dim 相对时间毫秒 As Single = CSng((播放位置 - 当前行.开始时间).TotalMilliseconds)
         If 相对时间毫秒 < 0.0F Then Return 0.0F
         Dim 切入过渡毫秒 As Single = Math.Max(1.0F, 当前歌词切入过渡毫秒)
-        Dim 切出过渡毫秒 As Single = 1.0F
+        Dim 切出比例 As Single = 1.0F
         If index + 1 < 歌词.条目.Count Then
             Dim 当前行到下一行毫秒 As Single = CSng((歌词.条目(index + 1).开始时间 - 当前行.开始时间).TotalMilliseconds)
             If 当前行到下一行毫秒 > 0.0F Then
                 切入过渡毫秒 = Math.Min(切入过渡毫秒, 当前行到下一行毫秒 * 0.5F)
                 Dim 当前行自有切出过渡毫秒 As Single = Math.Min(Math.Max(1.0F, 当前歌词切出过渡毫秒), 当前行到下一行毫秒 * 0.5F)
-                切出过渡毫秒 = Math.Clamp((当前行到下一行毫秒 - 相对时间毫秒) / 当前行自有切出过渡毫秒, 0.0F, 1.0F)
+                切出比例 = Math.Clamp((当前行到下一行毫秒 - 相对时间毫秒) / 当前行自有切出过渡毫秒, 0.0F, 1.0F)
             End If
         End If
-        Return 平滑步进(Math.Min(Math.Clamp(相对时间毫秒 / 切入过渡毫秒, 0.0F, 1.0F), 切出过渡毫秒))
+        Return 平滑步进(Math.Min(Math.Clamp(相对时间毫秒 / 切入过渡毫秒, 0.0F, 1.0F), 切出比例))
     End Function
 
     Private Shared Function 平滑步进(value As Single) As Single
@@ -397,7 +394,7 @@ Friend NotInheritable Class 播放器歌词呈现器
             ' True. A refused or failed upload is retried on the next tick.
             If Threading.Volatile.Read(图层签名有效标志) <> 0 AndAlso signature = 上次图层签名 Then Return
             Dim 下一个序号 = 图层序号 + 1UL
-            If Not 提交图层(客户区大小, commands, 下一个序号, 歌词区域宽度百分比, settings) Then Return
+            If Not 提交图层(客户区大小, commands, 下一个序号, 目标帧率, settings) Then Return
             图层序号 = 下一个序号
             上次图层签名 = signature
             Threading.Volatile.Write(图层签名有效标志, 1)
