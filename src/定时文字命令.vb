@@ -143,7 +143,7 @@ Public NotInheritable Class 定时文字命令
     ''' </summary>
     Private Shared Sub 混合文字内容(ByRef hash As UInt64, value As String)
         For Each 字符 As Char In value
-            hash = System.Numerics.BitOperations.RotateLeft(hash, 7) Xor CULng(AscW(字符) And &HFFFFL)
+            hash = System.Numerics.BitOperations.RotateLeft(hash, 7) Xor CULng(AscW(字符))
         Next
         hash = System.Numerics.BitOperations.RotateLeft(hash, 7) Xor &HFFFFUS
     End Sub
@@ -157,7 +157,7 @@ Public NotInheritable Class 定时文字命令
                                    行跨度 As Integer, 区域 As RectangleF,
                                    Optional 内容标识 As UInt64 = 0UL,
                                    Optional HDR高亮 As Boolean = False) As 定时文字命令
-        ArgumentNullException.ThrowIfNull(像素BGRA, "像素BGRA")
+        ArgumentNullException.ThrowIfNull(像素BGRA, NameOf(像素BGRA))
         Dim 命令 As New 定时文字命令()
         命令.设置位图(像素BGRA, 位图宽度, 位图高度, 行跨度, 区域, 内容标识, HDR高亮)
         Return 命令
@@ -168,7 +168,7 @@ Public NotInheritable Class 定时文字命令
                        Optional HDR高亮值 As Boolean = False)
         ' This is checked again here because Friend callers can reach this method without
         ' going through 创建位图.
-        ArgumentNullException.ThrowIfNull(像素BGRA, "像素BGRA")
+        ArgumentNullException.ThrowIfNull(像素BGRA, NameOf(像素BGRA))
         是位图 = True
         位图像素BGRA = 像素BGRA
         位图宽度 = 位图宽度值

@@ -548,7 +548,7 @@ Partial Public NotInheritable Class 播放器会话
         Dim 所需大小 As UInteger
         Dim 结果 = 调用(取得句柄(), IntPtr.Zero, 0UI, 所需大小)
         ' Both success and 缓冲区不足 are accepted from the sizing call.
-        If 结果 <> 原生播放器结果.缓冲区不足 AndAlso CInt(结果) <> 0 Then
+        If 结果 <> 原生播放器结果.缓冲区不足 AndAlso 结果 <> 原生播放器结果.成功 Then
             If Not 检查失败 Then Return String.Empty
             检查结果(结果)
         End If
@@ -558,7 +558,7 @@ Partial Public NotInheritable Class 播放器会话
         Dim 缓冲区 = Marshal.AllocHGlobal(CInt(所需大小))
         Try
             结果 = 调用(取得句柄(), 缓冲区, 所需大小, 所需大小)
-            If Not 检查失败 AndAlso CInt(结果) <> 0 Then Return String.Empty
+            If Not 检查失败 AndAlso 结果 <> 原生播放器结果.成功 Then Return String.Empty
             检查结果(结果)
             Return Marshal.PtrToStringUTF8(缓冲区)
         Finally
@@ -574,7 +574,7 @@ Partial Public NotInheritable Class 播放器会话
     End Function
 
     Private Sub 检查结果(结果 As 原生播放器结果)
-        If CInt(结果) <> 0 Then
+        If 结果 <> 原生播放器结果.成功 Then
             Dim 消息 = $"3FP 操作失败（{CInt(结果)}）。"
             ' Any failure while reading the native message is ignored so the original result
             ' code still surfaces.
@@ -595,8 +595,8 @@ Partial Public NotInheritable Class 播放器会话
     ''' </summary>
     Private Shared Sub 接收原生事件(上下文 As IntPtr, 事件类型 As UInteger, 详情UTF8 As IntPtr)
         Try
-            Dim 句柄 = System.Runtime.InteropServices.GCHandle.FromIntPtr(上下文)
-            Dim 状态 = TryCast(句柄.Target, 回调状态)
+            Dim 上下文句柄 = GCHandle.FromIntPtr(上下文)
+            Dim 状态 = TryCast(上下文句柄.Target, 回调状态)
             Dim 会话 As 播放器会话 = Nothing
             ' If the session has already been collected, the event is dropped.
             If 状态?.目标 IsNot Nothing AndAlso 状态.目标.TryGetTarget(会话) Then
