@@ -89,18 +89,8 @@ Public NotInheritable Class 媒体流信息
     <Text.Json.Serialization.JsonIgnore>
     Public ReadOnly Property 平均帧率 As Double
         Get
-            ' VB's / operator turns both Integer operands into Double before dividing, so the
-            ' result keeps its fraction and nothing is truncated. For example, 30000 / 1001 gives
-            ' about 29.97, not 29, and 25 / 1 gives 25.0. The denominator check means a zero,
-            ' which the other fields use to mark an unknown value, never reaches the division.
-            ' Without it, Double division by zero would not throw. It would give Infinity when the
-            ' numerator is positive, or NaN for 0 / 0, and either would pass into any caller that
-            ' formats or compares the rate. A negative denominator is also treated as unknown and
-            ' returns 0. A zero numerator over a positive denominator also yields 0, so callers
-            ' see one value for "no usable rate" whichever half is missing. The property is marked
-            ' JsonIgnore, so it is never written to or read from JSON. It is worked out on each
-            ' read from the two stored fields, so a change to either field after deserialization
-            ' shows up at once.
+            ' Integer / Integer divides as Double (30000 / 1001 gives about 29.97). A denominator of
+            ' zero or below marks an unknown rate and gives 0 instead of Infinity or NaN.
             Return If(平均帧率分母 > 0, 平均帧率分子 / 平均帧率分母, 0)
         End Get
     End Property
@@ -114,13 +104,7 @@ Public NotInheritable Class 媒体流信息
     <Text.Json.Serialization.JsonIgnore>
     Public ReadOnly Property 标称帧率 As Double
         Get
-            ' This uses the same rule as the average rate. Integer operands are divided as Double,
-            ' and a denominator of zero or below gives 0 instead of Infinity or NaN. For example,
-            ' 24000 / 1001 gives about 23.976, and 50 / 1 gives 50.0. A result of 0 stands for a
-            ' missing numerator, a missing denominator or an unusable fraction, so it cannot be
-            ' told apart from a true zero rate. It is worked out from the stored fraction on every
-            ' read and never serialized, so the numerator and denominator fields remain the only
-            ' source of this value.
+            ' The same rule as 平均帧率.
             Return If(标称帧率分母 > 0, 标称帧率分子 / 标称帧率分母, 0)
         End Get
     End Property
